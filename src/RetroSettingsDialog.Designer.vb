@@ -1,0 +1,4 @@
+Partial Class RetroSettingsDialog
+    Inherits Form
+
+End Class
