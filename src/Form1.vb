@@ -1,7 +1,6 @@
 Imports System.Text
 Imports System.IO
 Imports System.Drawing.Printing
-Imports DocumentFormat.OpenXml
 Imports DocumentFormat.OpenXml.Packaging
 Public Class Form1
 
@@ -293,8 +292,10 @@ Public Class Form1
         ' ── Add controls in correct Z-order (Fill FIRST, Left/Right/Top SECOND, Bottom LAST) ──
         Me.Controls.Add(txtEditor)
         Me.Controls.Add(pnlScroll)
-        Me.Controls.Add(pnlRuler)
-        Me.Controls.Add(pnlTop)
+        ' Both panels are already children; sending them to the back docks them first, above the
+        ' editor. Windows does this when an existing child is added again, Mono does not.
+        pnlRuler.SendToBack()
+        pnlTop.SendToBack()
         pnlBottomArea.Controls.Add(pnlFind)
         pnlBottomArea.Controls.Add(pnlSpell)
         ' pnlBottom is already a child of pnlBottomArea
@@ -1346,7 +1347,7 @@ Public Class Form1
                 lblFindStatus.Text = "  Not found"
                 Exit Try
             End If
-            Dim result As String = text.Replace(term, replacement, StringComparison.OrdinalIgnoreCase)
+            Dim result As String = Replace(text, term, replacement, Compare:=CompareMethod.Text)
             ' O(1) count when the length changes; single O(n) scan otherwise.
             Dim count As Long
             ' Equal lengths leave the text length unchanged, so matches must be counted by

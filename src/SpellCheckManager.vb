@@ -143,6 +143,37 @@ Friend Class SpellCheckManager
     End Function
 
     ''' <summary>
+    ''' Returns at most maxCount suggestions for word. The list is empty when the checker is
+    ''' unavailable or word is empty. If a later call throws, suggestions already gathered are
+    ''' still returned.
+    ''' </summary>
+    Public Function GetSuggestions(word As String, maxCount As Integer) As List(Of String)
+        Dim results As New List(Of String)
+        If Not _available OrElse String.IsNullOrEmpty(word) Then Return results
+
+        Dim enumerator As IEnumString = Nothing
+        ' Next writes one string pointer into this slot for each string it hands back.
+        Dim slot As IntPtr = Marshal.AllocCoTaskMem(IntPtr.Size)
+        Try
+            If _checker.Suggest(word, enumerator) <> 0 OrElse enumerator Is Nothing Then Return results
+            Dim fetched As UInteger = 0
+            Do While results.Count < maxCount AndAlso enumerator.Next(1, slot, fetched) = 0 AndAlso fetched = 1
+                Dim strPtr As IntPtr = Marshal.ReadIntPtr(slot)
+                results.Add(Marshal.PtrToStringUni(strPtr))
+                ' Each string belongs to the caller once Next has handed it over.
+                Marshal.FreeCoTaskMem(strPtr)
+            Loop
+        Catch
+            ' Suggestions not available or failed
+        Finally
+            If enumerator IsNot Nothing Then Marshal.ReleaseComObject(enumerator)
+            Marshal.FreeCoTaskMem(slot)
+        End Try
+
+        Return results
+    End Function
+
+    ''' <summary>
     ''' Releases the checker before the factory that created it. Fields are nulled, so a second call
     ''' does nothing more.
     ''' </summary>
