@@ -1302,15 +1302,15 @@ Public Class Form1
         ' The search starts just past the previous match, so F3 advances through repeated
         ' occurrences.
         Dim start As Integer = If(lastFindIndex >= 0, lastFindIndex + 1, 0)
-        ' With RichTextBoxFinds.None the search ignores case, and Find selects the match, which
-        ' DoReplaceOne relies on.
+        ' With RichTextBoxFinds.None the search ignores case. The match is selected, which
+        ' DoReplaceOne relies on; Windows' Find selects it itself, Mono's does not.
         Dim pos As Integer = txtEditor.Find(term, start, RichTextBoxFinds.None)
         Dim wrapped As Boolean = False
         ' The search wraps to the top once, and only when it did not already start there. A miss
         ' from position 0 is final.
         If pos = -1 AndAlso start > 0 Then pos = txtEditor.Find(term, 0, RichTextBoxFinds.None) : wrapped = True
         If pos >= 0 Then
-            lastFindIndex = pos : txtEditor.ScrollToCaret()
+            lastFindIndex = pos : txtEditor.Select(pos, term.Length) : txtEditor.ScrollToCaret()
             lblFindStatus.Text = If(wrapped, "  Wrapped", "  Found")
         Else
             lblFindStatus.Text = "  Not found" : lastFindIndex = -1
