@@ -2087,18 +2087,25 @@ Public Class Form1
             pd.DocumentName = If(currentFilePath <> "", Path.GetFileName(currentFilePath), "Untitled")
             AddHandler pd.PrintPage, Sub(s, e)
                                          Dim printFont As New Font("Courier New", 11)
+                                         ' Drawing is in points, with the margins converted from
+                                         ' hundredths of an inch. Mono draws the printer's default
+                                         ' hundredths as points, which pushed the last quarter of
+                                         ' each page off the paper.
+                                         e.Graphics.PageUnit = GraphicsUnit.Point
+                                         Dim margin As New RectangleF(e.MarginBounds.X * 0.72F, e.MarginBounds.Y * 0.72F,
+                                                                      e.MarginBounds.Width * 0.72F, e.MarginBounds.Height * 0.72F)
                                          Dim lineH As Single = printFont.GetHeight(e.Graphics)
                                          ' Lines per page come from the margin height. For
-                                         ' example, a 900 px margin area with 18 px lines gives 50
+                                         ' example, a 648 pt margin area with 13 pt lines gives 50
                                          ' lines.
-                                         Dim linesPerPage As Integer = CInt(e.MarginBounds.Height / lineH)
-                                         Dim y As Single = e.MarginBounds.Top
+                                         Dim linesPerPage As Integer = CInt(margin.Height / lineH)
+                                         Dim y As Single = margin.Top
                                          Dim count As Integer = 0
                                          ' lineIndex lives outside the handler, so each PrintPage
                                          ' call continues where the previous page stopped.
                                          While lineIndex < printLines.Length AndAlso count < linesPerPage
                                              e.Graphics.DrawString(printLines(lineIndex), printFont,
-                                                 Brushes.Black, e.MarginBounds.Left, y)
+                                                 Brushes.Black, margin.Left, y)
                                              y += lineH
                                              lineIndex += 1 : count += 1
                                          End While
