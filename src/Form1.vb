@@ -1993,8 +1993,10 @@ Public Class Form1
             bg.Bounds = s.Bounds
             _blackoutForms.Add(bg)
         Next
-        ' Bring the main form back to front after all overlay forms have been shown.
+        ' Bring the main form back to front after all overlay forms have been shown. Under Mono
+        ' the keys stay with the last form shown until the editor takes focus again.
         Me.Activate()
+        txtEditor.Focus()
     End Sub
 
     Private Sub TeardownMultiMonitor()

@@ -19,6 +19,8 @@ Public Class BlackoutTests
                            Assert.Equal(screens.Length - 2, black.Length)
                            Assert.All(black, Sub(f) Assert.Equal(Color.Black, f.BackColor))
                            Assert.Contains(screens((main + 2) Mod screens.Length).Bounds, black.Select(Function(f) f.Bounds))
+                           ' Typing still goes to the editor.
+                           Assert.True(Editor(form).Focused)
                            ' F11 moves the main screen on.
                            Press(form, Keys.F11)
                        Next
