@@ -3,20 +3,21 @@ Public Class EditorModeTests
     Private Shared ReadOnly SpellErr As Integer = Color.FromArgb(70, 0, 0).ToArgb()
 
     ''' <summary>
-    ''' A new, empty document in Editor Mode, with text typed at the caret a key at a time, or
-    ''' pasted at once.
+    ''' Runs body against a new, empty document in Editor Mode, with text typed at the caret a key
+    ''' at a time, or pasted at once.
     ''' </summary>
-    Private Shared Function StartInEditorMode(text As String, Optional paste As Boolean = False) As Form1
-        Dim form = StartForm1()
-        Press(form, Keys.Control Or Keys.N)
-        Press(form, Keys.F12)
-        Assert.True(WaitFor(Function() Field(Of Boolean)(form, "_editorMode")))
-        For Each typed In If(paste, {text}, text.Select(Function(c) c.ToString()))
-            Editor(form).SelectedText = typed
-            Pump(70)
-        Next
-        Return form
-    End Function
+    Private Shared Sub WithEditorMode(text As String, body As Action(Of Form1), Optional paste As Boolean = False)
+        WithForm1(Sub(form)
+                      Press(form, Keys.Control Or Keys.N)
+                      Press(form, Keys.F12)
+                      Assert.True(WaitFor(Function() Field(Of Boolean)(form, "_editorMode")))
+                      For Each typed In If(paste, {text}, text.Select(Function(c) c.ToString()))
+                          Editor(form).SelectedText = typed
+                          Pump(70)
+                      Next
+                      body(form)
+                  End Sub)
+    End Sub
 
     Private Shared Function BackAt(ed As RichTextBox, start As Integer, length As Integer) As Integer
         ed.Select(start, length)
@@ -25,149 +26,128 @@ Public Class EditorModeTests
 
     <Fact>
     Public Sub F12SwitchesToTheGreenEditorModeAndBack()
-        Ui.Run(Sub()
-                   Dim form = StartInEditorMode("Teh cat")
-                   Try
-                       Dim ed = Editor(form)
-                       Assert.Equal("[ UNTITLED ]  [ EDITOR ]", LabelText(form, "lblFilename"))
-                       Assert.Equal(Color.FromArgb(0, 10, 4), ed.BackColor)
-                       Assert.True(Field(Of Panel)(form, "pnlSpell").Visible)
-                       Assert.True(WaitFor(Function() LabelText(form, "lblSpellWord") = " Teh"))
-                       Assert.Equal(SpellErr, BackAt(ed, 0, 3))
-                       ed.Select(4, 3)
-                       Assert.Equal(Red, ed.SelectionColor.ToArgb())
-                       Press(form, Keys.F12)
-                       Assert.True(WaitFor(Function() Not Field(Of Boolean)(form, "_editorMode")))
-                       Assert.Equal(Color.FromArgb(10, 7, 0), ed.BackColor)
-                       Assert.False(Field(Of Panel)(form, "pnlSpell").Visible)
-                       Assert.Equal("[ UNTITLED ]", LabelText(form, "lblFilename"))
-                       Assert.Equal(Color.FromArgb(10, 7, 0).ToArgb(), BackAt(ed, 0, 3))
-                   Finally
-                       Quit(form)
-                   End Try
-               End Sub)
+        WithEditorMode("Teh cat",
+                       Sub(form)
+                      Dim ed = Editor(form)
+                      Assert.Equal("[ UNTITLED ]  [ EDITOR ]", LabelText(form, "lblFilename"))
+                      Assert.Equal(Color.FromArgb(0, 10, 4), ed.BackColor)
+                      Assert.True(Field(Of Panel)(form, "pnlSpell").Visible)
+                      Assert.True(WaitFor(Function() LabelText(form, "lblSpellWord") = " Teh"))
+                      Assert.Equal(SpellErr, BackAt(ed, 0, 3))
+                      ed.Select(4, 3)
+                      Assert.Equal(Red, ed.SelectionColor.ToArgb())
+                      Press(form, Keys.F12)
+                      Assert.True(WaitFor(Function() Not Field(Of Boolean)(form, "_editorMode")))
+                      Assert.Equal(Color.FromArgb(10, 7, 0), ed.BackColor)
+                      Assert.False(Field(Of Panel)(form, "pnlSpell").Visible)
+                      Assert.Equal("[ UNTITLED ]", LabelText(form, "lblFilename"))
+                      Assert.Equal(Color.FromArgb(10, 7, 0).ToArgb(), BackAt(ed, 0, 3))
+                       End Sub)
     End Sub
 
     <Fact>
     Public Sub FindWrapsAndReplaceActsOnTheMatchOrOnAll()
-        Ui.Run(Sub()
-                   Dim form = StartInEditorMode("Cat cat CAT dog")
-                   Try
-                       Dim ed = Editor(form)
-                       Dim find = Field(Of TextBox)(form, "txtFind")
-                       Dim status = Function() LabelText(form, "lblFindStatus")
-                       Press(form, Keys.Control Or Keys.F)
-                       Assert.True(Field(Of Panel)(form, "pnlFind").Visible)
-                       find.Text = "cat"
-                       Press(find, Keys.Enter)
-                       Assert.Equal({0, 3}, {ed.SelectionStart, ed.SelectionLength})
-                       Press(form, Keys.F3)
-                       Press(form, Keys.F3)
-                       Assert.Equal(8, ed.SelectionStart)
-                       Assert.Equal("  Found", status())
-                       Press(form, Keys.F3)
-                       Assert.Equal(0, ed.SelectionStart)
-                       Assert.Equal("  Wrapped", status())
-                       ' Ctrl+H replaces the selected match only, then finds the next.
-                       Field(Of TextBox)(form, "txtReplace").Text = "dog"
-                       Press(form, Keys.Control Or Keys.H)
-                       Assert.Equal("dog cat CAT dog", ed.Text)
-                       Assert.Equal(4, ed.SelectionStart)
-                       ' Replace all ignores case; the count holds for longer and equal replacements.
-                       Field(Of TextBox)(form, "txtReplace").Text = "bird"
-                       Press(form, Keys.Control Or Keys.Shift Or Keys.H)
-                       Assert.Equal("dog bird bird dog", ed.Text)
-                       Assert.Equal("  Replaced 2", status())
-                       find.Text = "DOG"
-                       Field(Of TextBox)(form, "txtReplace").Text = "cow"
-                       Press(form, Keys.Control Or Keys.Shift Or Keys.H)
-                       Assert.Equal("cow bird bird cow", ed.Text)
-                       Assert.Equal("  Replaced 2", status())
-                       Assert.Equal("[modified]", LabelText(form, "lblModified"))
-                       find.Text = "zebra"
-                       Press(form, Keys.F3)
-                       Assert.Equal("  Not found", status())
-                       Press(find, Keys.Escape)
-                       Assert.False(Field(Of Panel)(form, "pnlFind").Visible)
-                   Finally
-                       Quit(form)
-                   End Try
-               End Sub)
+        WithEditorMode("Cat cat CAT dog",
+                       Sub(form)
+                      Dim ed = Editor(form)
+                      Dim find = Field(Of TextBox)(form, "txtFind")
+                      Dim status = Function() LabelText(form, "lblFindStatus")
+                      Press(form, Keys.Control Or Keys.F)
+                      Assert.True(Field(Of Panel)(form, "pnlFind").Visible)
+                      find.Text = "cat"
+                      Press(find, Keys.Enter)
+                      Assert.Equal({0, 3}, {ed.SelectionStart, ed.SelectionLength})
+                      Press(form, Keys.F3)
+                      Press(form, Keys.F3)
+                      Assert.Equal(8, ed.SelectionStart)
+                      Assert.Equal("  Found", status())
+                      Press(form, Keys.F3)
+                      Assert.Equal(0, ed.SelectionStart)
+                      Assert.Equal("  Wrapped", status())
+                      ' Ctrl+H replaces the selected match only, then finds the next.
+                      Field(Of TextBox)(form, "txtReplace").Text = "dog"
+                      Press(form, Keys.Control Or Keys.H)
+                      Assert.Equal("dog cat CAT dog", ed.Text)
+                      Assert.Equal(4, ed.SelectionStart)
+                      ' Replace all ignores case; the count holds for longer and equal replacements.
+                      Field(Of TextBox)(form, "txtReplace").Text = "bird"
+                      Press(form, Keys.Control Or Keys.Shift Or Keys.H)
+                      Assert.Equal("dog bird bird dog", ed.Text)
+                      Assert.Equal("  Replaced 2", status())
+                      find.Text = "DOG"
+                      Field(Of TextBox)(form, "txtReplace").Text = "cow"
+                      Press(form, Keys.Control Or Keys.Shift Or Keys.H)
+                      Assert.Equal("cow bird bird cow", ed.Text)
+                      Assert.Equal("  Replaced 2", status())
+                      Assert.Equal("[modified]", LabelText(form, "lblModified"))
+                      find.Text = "zebra"
+                      Press(form, Keys.F3)
+                      Assert.Equal("  Not found", status())
+                      Press(find, Keys.Escape)
+                      Assert.False(Field(Of Panel)(form, "pnlFind").Visible)
+                       End Sub)
     End Sub
 
     <Fact>
     Public Sub SpellCheckMarksWordsOffersSuggestionsAndIgnores()
-        Ui.Run(Sub()
-                   Dim form = StartInEditorMode("Teh quick brwn fox")
-                   Try
-                       Dim ed = Editor(form)
-                       Dim word = Function() LabelText(form, "lblSpellWord")
-                       Dim count = Function() LabelText(form, "lblSpellCount")
-                       Assert.True(WaitFor(Function() word() = " Teh"), word())
-                       Assert.Equal("1/2", count())
-                       Assert.Equal(SpellErr, BackAt(ed, 10, 4))
-                       Press(form, Keys.F7)
-                       Assert.Equal(" brwn", word())
-                       Assert.Equal("2/2", count())
-                       Dim sug = Field(Of Button())(form, "_spellSugBtns")
-                       Assert.Contains("brown", sug.Where(Function(b) b.Visible).Select(Function(b) b.Text))
-                       Click(form, "brown")
-                       Assert.Equal("Teh quick brown fox", ed.Text)
-                       Assert.Equal("[modified]", LabelText(form, "lblModified"))
-                       ed.Select(10, 5)
-                       Assert.Equal(Red, ed.SelectionColor.ToArgb())
-                       Assert.True(WaitFor(Function() count() = "1/1"), count())
-                       Click(form, "IGNORE")
-                       Assert.Equal("no errors", word())
-                       ed.Select(ed.TextLength, 0)
-                       ed.SelectedText = " teh"
-                       Assert.True(WaitFor(Function() Not Field(Of Boolean)(form, "_spellCheckDirty")))
-                       Assert.Equal("no errors", word())
-                       ed.Text = New String("a"c, 200001)
-                       Assert.True(WaitFor(Function() count() = "doc too large"), count())
-                   Finally
-                       Quit(form)
-                   End Try
-               End Sub)
+        WithEditorMode("Teh quick brwn fox",
+                       Sub(form)
+                      Dim ed = Editor(form)
+                      Dim word = Function() LabelText(form, "lblSpellWord")
+                      Dim count = Function() LabelText(form, "lblSpellCount")
+                      Assert.True(WaitFor(Function() word() = " Teh"), word())
+                      Assert.Equal("1/2", count())
+                      Assert.Equal(SpellErr, BackAt(ed, 10, 4))
+                      Press(form, Keys.F7)
+                      Assert.Equal(" brwn", word())
+                      Assert.Equal("2/2", count())
+                      Dim sug = Field(Of Button())(form, "_spellSugBtns")
+                      Assert.Contains("brown", sug.Where(Function(b) b.Visible).Select(Function(b) b.Text))
+                      Click(form, "brown")
+                      Assert.Equal("Teh quick brown fox", ed.Text)
+                      Assert.Equal("[modified]", LabelText(form, "lblModified"))
+                      ed.Select(10, 5)
+                      Assert.Equal(Red, ed.SelectionColor.ToArgb())
+                      Assert.True(WaitFor(Function() count() = "1/1"), count())
+                      Click(form, "IGNORE")
+                      Assert.Equal("no errors", word())
+                      ed.Select(ed.TextLength, 0)
+                      ed.SelectedText = " teh"
+                      Assert.True(WaitFor(Function() Not Field(Of Boolean)(form, "_spellCheckDirty")))
+                      Assert.Equal("no errors", word())
+                      ed.Text = New String("a"c, 200001)
+                      Assert.True(WaitFor(Function() count() = "doc too large"), count())
+                       End Sub)
     End Sub
 
     <Fact>
     Public Sub ScrollingTheEditorQueuesASpellCheckOfTheNewLines()
-        Ui.Run(Sub()
-                   Dim form = StartInEditorMode(String.Join(vbLf, Enumerable.Range(1, 200).Select(Function(i) $"line {i}")), paste:=True)
-                   Try
-                       Dim ed = Editor(form)
-                       Dim dirty = GetType(Form1).GetField("_spellCheckDirty", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-                       ed.Select(0, 0)
-                       ed.ScrollToCaret()
-                       ' As if the check of the lines in view had just run.
-                       dirty.SetValue(form, False)
-                       ed.Select(ed.TextLength, 0)
-                       ed.ScrollToCaret()
-                       Assert.True(CBool(dirty.GetValue(form)))
-                   Finally
-                       Quit(form)
-                   End Try
-               End Sub)
+        WithEditorMode(String.Join(vbLf, Enumerable.Range(1, 200).Select(Function(i) $"line {i}")),
+                       Sub(form)
+                      Dim ed = Editor(form)
+                      Dim dirty = GetType(Form1).GetField("_spellCheckDirty", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+                      ed.Select(0, 0)
+                      ed.ScrollToCaret()
+                      ' As if the check of the lines in view had just run.
+                      dirty.SetValue(form, False)
+                      ed.Select(ed.TextLength, 0)
+                      ed.ScrollToCaret()
+                      Assert.True(CBool(dirty.GetValue(form)))
+                       End Sub, paste:=True)
     End Sub
 
     <Fact>
     Public Sub F1ShowsTheQuickReferenceAndF1OrEscCloses()
-        Ui.Run(Sub()
-                   Dim form = StartForm1()
-                   Try
-                       For Each closeKey In {Keys.F1, Keys.Escape}
-                           Press(form, Keys.F1)
-                           Dim overlay = Field(Of Panel)(form, "overlayPanel")
-                           Assert.Contains("Quick Reference", overlay.Controls(0).Text)
-                           Assert.Contains("Auto-save: every 5 min", overlay.Controls(0).Text)
-                           Press(form, closeKey)
-                           Assert.Null(Field(Of Panel)(form, "overlayPanel"))
-                           Assert.True(overlay.IsDisposed)
-                       Next
-                   Finally
-                       Quit(form)
-                   End Try
-               End Sub)
+        WithForm1(Sub(form)
+                      For Each closeKey In {Keys.F1, Keys.Escape}
+                          Press(form, Keys.F1)
+                          Dim overlay = Field(Of Panel)(form, "overlayPanel")
+                          Assert.Contains("Quick Reference", overlay.Controls(0).Text)
+                          Assert.Contains("Auto-save: every 5 min", overlay.Controls(0).Text)
+                          Press(form, closeKey)
+                          Assert.Null(Field(Of Panel)(form, "overlayPanel"))
+                          Assert.True(overlay.IsDisposed)
+                      Next
+                  End Sub)
     End Sub
 End Class

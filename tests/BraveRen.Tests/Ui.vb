@@ -153,17 +153,34 @@ Friend Module Ui
 
     ''' <summary>
     ''' Saves the settings the program will load, then opens Form1 as the program's main form.
-    ''' Blackout is off unless prepare turns it on, so a second screen stays untouched.
+    ''' Blackout is off unless prepare turns it on, so a second screen stays untouched. The next
+    ''' start keeps the settings the last form left.
     ''' </summary>
-    Public Function StartForm1(Optional prepare As Action(Of AppSettings) = Nothing) As Form1
-        Dim settings As New AppSettings() With {.MultiMonitorBlackout = False}
-        prepare?.Invoke(settings)
-        settings.Save()
+    Public Function StartForm1(Optional prepare As Action(Of AppSettings) = Nothing, Optional nextStart As Boolean = False) As Form1
+        If Not nextStart Then
+            Dim settings As New AppSettings() With {.MultiMonitorBlackout = False}
+            prepare?.Invoke(settings)
+            settings.Save()
+        End If
         Dim form As New Form1()
         form.Show()
         Pump(100)
         Return form
     End Function
+
+    ''' <summary>
+    ''' Runs body on the UI thread against a freshly started Form1, which is closed afterwards.
+    ''' </summary>
+    Public Sub WithForm1(body As Action(Of Form1), Optional prepare As Action(Of AppSettings) = Nothing, Optional nextStart As Boolean = False)
+        Run(Sub()
+                Dim form = StartForm1(prepare, nextStart)
+                Try
+                    body(form)
+                Finally
+                    Quit(form)
+                End Try
+            End Sub)
+    End Sub
 
     ''' <summary>
     ''' Closes the form, discarding unsaved work if it asks.
