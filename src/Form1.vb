@@ -828,10 +828,10 @@ Public Class Form1
             Case e.Control AndAlso e.KeyCode = Keys.H AndAlso Not e.Shift
                 ' In a single-line If, every statement after Then belongs to the condition, so
                 ' both calls run only in Editor Mode.
-                e.Handled = True : If _editorMode Then ShowFind() : DoReplaceOne()
+                e.SuppressKeyPress = True : If _editorMode Then ShowFind() : DoReplaceOne()
 
             Case e.Control AndAlso e.KeyCode = Keys.H AndAlso e.Shift
-                e.Handled = True : If _editorMode Then ShowFind() : DoReplaceAll()
+                e.SuppressKeyPress = True : If _editorMode Then ShowFind() : DoReplaceAll()
 
             Case e.Control AndAlso e.KeyCode = Keys.P
                 e.Handled = True : DoPrint()
@@ -1105,6 +1105,7 @@ Public Class Form1
             suppressModified = True
             txtEditor.Clear()
             suppressModified = False
+            _lineColDirty = True    ' Mono raises no SelectionChanged on Clear
             currentFilePath = ""
             SetModified(False)
             UpdateFilenameLabel()
@@ -1236,15 +1237,14 @@ Public Class Form1
     End Sub
 
     Private Sub FlashSaved()
-        Dim prev As String = lblFilename.Text
         lblFilename.ForeColor = CurFgDim
         lblFilename.Text = "[ SAVED ]"
-        ' This is a one-shot timer that stops and disposes itself after restoring the filename
-        ' label.
+        ' This is a one-shot timer that stops and disposes itself after setting the filename
+        ' label to the document open by then.
         Dim flash As New Timer() With {.Interval = 1200}
         AddHandler flash.Tick, Sub(s2, ev2)
                                    lblFilename.ForeColor = CurFg
-                                   lblFilename.Text = prev
+                                   UpdateFilenameLabel()
                                    flash.Stop()
                                    flash.Dispose()
                                End Sub
@@ -1925,8 +1925,11 @@ Public Class Form1
         ' modified. The document is marked modified explicitly afterwards.
         _settingEditorColor = True : suppressModified = True
         txtEditor.Select(rec.StartIndex, rec.Length)
-        txtEditor.SelectionColor = ClrEditorChange  ' replacement word shows as red revision
         txtEditor.SelectedText = suggestion
+        ' Coloured after insertion: Mono gives inserted text the colour of the text before it.
+        txtEditor.Select(rec.StartIndex, suggestion.Length)
+        txtEditor.SelectionColor = ClrEditorChange  ' replacement word shows as red revision
+        txtEditor.Select(rec.StartIndex + suggestion.Length, 0)
         suppressModified = False : _settingEditorColor = False
         SetModified(True)
         ' The replacement may change the text length and shift every later offset, so the list is

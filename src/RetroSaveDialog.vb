@@ -181,7 +181,7 @@ Partial Public Class RetroSaveDialog
     Private Function MakeFmtButton(text As String, x As Integer, y As Integer, fmt As String, tabIdx As Integer) As Button
         Dim btn As New Button() With {
             .Text = text, .FlatStyle = FlatStyle.Flat,
-            .Font = New Font("Courier New", 10), .Location = New Point(x, y), .Size = New Size(54, 24),
+            .Font = New Font("Courier New", 10), .Location = New Point(x, y), .Size = New Size(54, 26),
             .TabStop = True, .TabIndex = tabIdx, .Cursor = Cursors.Hand
         }
         btn.FlatAppearance.BorderSize = 1
@@ -197,7 +197,7 @@ Partial Public Class RetroSaveDialog
     Private Function MakeActionButton(text As String, x As Integer, y As Integer, isPrimary As Boolean) As Button
         Dim btn As New Button() With {
             .Text = text, .FlatStyle = FlatStyle.Flat,
-            .Font = New Font("Courier New", 10, FontStyle.Bold), .Location = New Point(x, y), .Size = New Size(100, 24),
+            .Font = New Font("Courier New", 10, FontStyle.Bold), .Location = New Point(x, y), .Size = New Size(100, 26),
             .TabStop = True
         }
         btn.FlatAppearance.BorderSize = 1

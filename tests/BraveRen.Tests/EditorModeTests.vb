@@ -64,14 +64,18 @@ Public Class EditorModeTests
                       Press(form, Keys.F3)
                       Assert.Equal(0, ed.SelectionStart)
                       Assert.Equal("  Wrapped", status())
-                      ' Ctrl+H replaces the selected match only, then finds the next.
-                      Field(Of TextBox)(form, "txtReplace").Text = "dog"
-                      Press(form, Keys.Control Or Keys.H)
+                      ' Ctrl+H replaces the selected match only, then finds the next. Typed into the
+                      ' Replace box, the key's backspace character must not reach it.
+                      Dim replace = Field(Of TextBox)(form, "txtReplace")
+                      replace.Text = "dog"
+                      Type(replace, "^h")
                       Assert.Equal("dog cat CAT dog", ed.Text)
+                      Assert.Equal("dog", replace.Text)
                       Assert.Equal(4, ed.SelectionStart)
                       ' Replace all ignores case; the count holds for longer and equal replacements.
-                      Field(Of TextBox)(form, "txtReplace").Text = "bird"
-                      Press(form, Keys.Control Or Keys.Shift Or Keys.H)
+                      replace.Text = "bird"
+                      Type(find, "^+h")
+                      Assert.Equal("cat", find.Text)
                       Assert.Equal("dog bird bird dog", ed.Text)
                       Assert.Equal("  Replaced 2", status())
                       find.Text = "DOG"
@@ -90,9 +94,12 @@ Public Class EditorModeTests
 
     <Fact>
     Public Sub SpellCheckMarksWordsOffersSuggestionsAndIgnores()
-        WithEditorMode("Teh quick brwn fox",
-                       Sub(form)
+        WithForm1(Sub(form)
                       Dim ed = Editor(form)
+                      Press(form, Keys.Control Or Keys.N)
+                      ' Written before Editor Mode: no word is red until one is replaced.
+                      ed.SelectedText = "Teh quick brwn fox"
+                      Press(form, Keys.F12)
                       Dim word = Function() LabelText(form, "lblSpellWord")
                       Dim count = Function() LabelText(form, "lblSpellCount")
                       Assert.True(WaitFor(Function() word() = " Teh"), word())
@@ -106,6 +113,7 @@ Public Class EditorModeTests
                       Click(form, "brown")
                       Assert.Equal("Teh quick brown fox", ed.Text)
                       Assert.Equal("[modified]", LabelText(form, "lblModified"))
+                      Assert.Equal({15, 0}, {ed.SelectionStart, ed.SelectionLength})
                       ed.Select(10, 5)
                       Assert.Equal(Red, ed.SelectionColor.ToArgb())
                       Assert.True(WaitFor(Function() count() = "1/1"), count())
@@ -117,7 +125,7 @@ Public Class EditorModeTests
                       Assert.Equal("no errors", word())
                       ed.Text = New String("a"c, 200001)
                       Assert.True(WaitFor(Function() count() = "doc too large"), count())
-                       End Sub)
+                  End Sub)
     End Sub
 
     <Fact>

@@ -34,6 +34,8 @@ Public Class FileTests
                                     Reply("YES", Sub() Press(form, Keys.Control Or Keys.N))
                                     Assert.Equal("first second", IO.File.ReadAllText(file))
                                     Assert.Equal("", ed.Text)
+                                    ' Still the new document once the save's flash is over.
+                                    Pump(1300)
                                     Assert.Equal("[ UNTITLED ]", LabelText(form, "lblFilename"))
                                     ed.AppendText("thrown away")
                                     Reply("NO", Sub() Press(form, Keys.Control Or Keys.N))

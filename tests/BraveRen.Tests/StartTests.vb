@@ -41,6 +41,8 @@ Public Class StartTests
                       Assert.Equal("Pg 2", LabelText(form, "lblPages"))
                       ed.Select(ed.TextLength - 1, 0)
                       Assert.True(WaitFor(Function() LabelText(form, "lblLineCol") = "Ln 26  Col 3"), LabelText(form, "lblLineCol"))
+                      Reply("NO", Sub() Press(form, Keys.Control Or Keys.N))
+                      Assert.True(WaitFor(Function() LabelText(form, "lblLineCol") = "Ln 1  Col 1"), LabelText(form, "lblLineCol"))
                   End Sub)
     End Sub
 

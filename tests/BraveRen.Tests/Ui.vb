@@ -89,6 +89,21 @@ Friend Module Ui
     End Sub
 
     ''' <summary>
+    ''' Types keys (SendKeys codes) into target through Mono's own keyboard input: key messages
+    ''' and the characters the message loop makes of them. SendKeys alone sends to the window
+    ''' manager's active window, and the tests' display has no window manager.
+    ''' </summary>
+    Public Sub Type(target As Control, keys As String)
+        target.Focus()
+        Dim statics = BindingFlags.NonPublic Or BindingFlags.Static
+        GetType(SendKeys).GetMethod("Parse", statics).Invoke(Nothing, {keys})
+        Dim queue = CType(GetType(SendKeys).GetField("keys", statics).GetValue(Nothing), Collections.Queue)
+        GetType(SendKeys).Assembly.GetType("System.Windows.Forms.XplatUI").GetMethod("SendInput", statics).Invoke(Nothing, {target.Handle, queue})
+        queue.Clear()
+        Pump(100)
+    End Sub
+
+    ''' <summary>
     ''' Fires a WinForms timer's Tick through the handlers the form attached to it.
     ''' </summary>
     Public Sub Tick(timer As Timer)
