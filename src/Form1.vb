@@ -460,17 +460,23 @@ Public Class Form1
     ' ── Custom border painters ───────────────────────────────────────────────
     Private Sub DrawBarBorderBottom(sender As Object, e As PaintEventArgs)
         Dim p As Panel = DirectCast(sender, Panel)
-        e.Graphics.DrawLine(New Pen(CurBarLine), 0, p.Height - 1, p.Width, p.Height - 1)
+        Using pen As New Pen(CurBarLine)
+            e.Graphics.DrawLine(pen, 0, p.Height - 1, p.Width, p.Height - 1)
+        End Using
     End Sub
 
     Private Sub DrawBarBorderTop(sender As Object, e As PaintEventArgs)
         Dim p As Panel = DirectCast(sender, Panel)
-        e.Graphics.DrawLine(New Pen(CurBarLine), 0, 0, p.Width, 0)
+        Using pen As New Pen(CurBarLine)
+            e.Graphics.DrawLine(pen, 0, 0, p.Width, 0)
+        End Using
     End Sub
 
     Private Sub DrawBottomBarBorder(sender As Object, e As PaintEventArgs)
         Dim p As Panel = DirectCast(sender, Panel)
-        e.Graphics.DrawLine(New Pen(CurDark), 0, 0, p.Width, 0)
+        Using pen As New Pen(CurDark)
+            e.Graphics.DrawLine(pen, 0, 0, p.Width, 0)
+        End Using
     End Sub
 
     ' ── Writer-mode ruler bar ────────────────────────────────────────────────
@@ -540,8 +546,10 @@ Public Class Form1
         End If
 
         ' Outer border lines
-        g.DrawLine(New Pen(CurBarLine), 0, 0, rp.Width, 0)
-        g.DrawLine(New Pen(CurBarLine), 0, h - 1, rp.Width, h - 1)
+        Using penBar As New Pen(CurBarLine)
+            g.DrawLine(penBar, 0, 0, rp.Width, 0)
+            g.DrawLine(penBar, 0, h - 1, rp.Width, h - 1)
+        End Using
     End Sub
 
     ' ── Custom scrollbar helpers ─────────────────────────────────────────────
@@ -573,7 +581,9 @@ Public Class Form1
         Return New Rectangle(1, Math.Max(0, Math.Min(trackH - thumbH, thumbY)), 12, thumbH)
     End Function
     Private Sub PaintScrollBar(sender As Object, e As PaintEventArgs)
-        e.Graphics.FillRectangle(New SolidBrush(CurDark), GetScrollThumb())
+        Using br As New SolidBrush(CurDark)
+            e.Graphics.FillRectangle(br, GetScrollThumb())
+        End Using
     End Sub
     Private Sub Editor_ScrollChanged(sender As Object, e As EventArgs)
         If pnlScroll IsNot Nothing Then pnlScroll.Invalidate()
@@ -660,7 +670,7 @@ Public Class Form1
         End If
         ' Suppress Tab inserting a tab character
         If e.KeyCode = Keys.Tab AndAlso Not e.Control AndAlso Not e.Shift Then
-            e.Handled = True : Exit Sub
+            e.SuppressKeyPress = True : Exit Sub
         End If
         ' Home and End jump to the start and end of the whole document, not the current line. The
         ' Shift and Ctrl combinations keep their usual behaviour.
@@ -1501,8 +1511,10 @@ Public Class Form1
 
         ' Draw a simple border around the panel
         AddHandler overlayPanel.Paint, Sub(s, ev)
-                                           ev.Graphics.DrawRectangle(New Pen(ClrBarLine), 0, 0,
+                                           Using pen As New Pen(ClrBarLine)
+                                               ev.Graphics.DrawRectangle(pen, 0, 0,
                 overlayPanel.Width - 1, overlayPanel.Height - 1)
+                                           End Using
                                        End Sub
 
         Me.Controls.Add(overlayPanel)
@@ -1591,8 +1603,8 @@ Public Class Form1
         lblSpellCount.Text = ""
         If tmrSpellCheck Is Nothing Then
             tmrSpellCheck = New Timer()
-            ' The check runs at most every 2.5 s and only when something marked it dirty. The
-            ' timer is created once and reused on later entries.
+            ' The timer checks at most every 2.5 s and only when something marked it dirty; a
+            ' replaced suggestion checks at once. It is created once and reused on later entries.
             tmrSpellCheck.Interval = 2500
             AddHandler tmrSpellCheck.Tick, AddressOf SpellCheck_Tick
         End If
@@ -1631,7 +1643,20 @@ Public Class Form1
     Private Sub ApplyColorScheme()
         Me.BackColor = CurBg
         txtEditor.BackColor = CurBg
+        ' Setting ForeColor recolours all text, so the red revision marks are found first and put
+        ' back afterwards. Neither is an edit, and the selection is restored.
+        _settingEditorColor = True : suppressModified = True
+        Dim selS As Integer = txtEditor.SelectionStart, selL As Integer = txtEditor.SelectionLength
+        Dim marks As New List(Of Point)
+        FindChangeMarks(0, txtEditor.TextLength, marks)
         txtEditor.ForeColor = CurFg
+        For Each m As Point In marks
+            txtEditor.Select(m.X, m.Y) : txtEditor.SelectionColor = ClrEditorChange
+        Next
+        txtEditor.Select(selS, selL)
+        ' Typing goes on in the mode's colour, not in that of a red mark before the caret.
+        If selL = 0 Then txtEditor.SelectionColor = If(_editorMode, ClrEditorChange, CurFg)
+        suppressModified = False : _settingEditorColor = False
         pnlTop.BackColor = CurStatusBg
         pnlRuler.BackColor = CurStatusBg
         ' The status bar is drawn inverted, with a foreground-coloured fill and dark labels.
@@ -1655,6 +1680,21 @@ Public Class Form1
                            "F1 Help  F10 Settings  Ctrl+S Save  F7 Spell  Ctrl+F Find  Ctrl+H Replace  Ctrl+P Print  Ctrl+=/- Zoom  Ctrl+Q Quit",
                            "F1 Help  F10 Settings  Ctrl+S Save  Ctrl+Shift+S Save As  Ctrl+O Open  Ctrl+N New  Ctrl+P Print  Ctrl+=/- Zoom  Ctrl+Q Quit")
         pnlTop.Invalidate() : pnlRuler.Invalidate() : pnlBottom.Invalidate() : pnlScroll.Invalidate()
+    End Sub
+
+    ''' <summary>Adds to marks each run in [start, start + length) that has the change colour, as
+    ''' (X = start, Y = length). A range of more than one colour reads as Color.Empty, so it is
+    ''' halved until each part has one colour.</summary>
+    Private Sub FindChangeMarks(start As Integer, length As Integer, marks As List(Of Point))
+        If length <= 0 Then Exit Sub
+        txtEditor.Select(start, length)
+        Dim c As Color = txtEditor.SelectionColor
+        If c.IsEmpty AndAlso length > 1 Then
+            FindChangeMarks(start, length \ 2, marks)
+            FindChangeMarks(start + length \ 2, length - length \ 2, marks)
+        ElseIf c.ToArgb() = ClrEditorChange.ToArgb() Then
+            marks.Add(New Point(start, length))
+        End If
     End Sub
 
     ' ── Spell check (Editor Mode) ─────────────────────────────────────────────
@@ -1766,7 +1806,9 @@ Public Class Form1
         }
         AddHandler pnlSpell.Paint,
             Sub(s2, ev2)
-                ev2.Graphics.DrawLine(New Pen(ClrEditorBarLine), 0, 0, pnlSpell.Width, 0)
+                Using pen As New Pen(ClrEditorBarLine)
+                    ev2.Graphics.DrawLine(pen, 0, 0, pnlSpell.Width, 0)
+                End Using
             End Sub
         ' ── SPELL: tag ────────────────────────────────────────────────────────
         Dim spellTag As New Label() With {
@@ -1933,8 +1975,9 @@ Public Class Form1
         suppressModified = False : _settingEditorColor = False
         SetModified(True)
         ' The replacement may change the text length and shift every later offset, so the list is
-        ' rebuilt on the next check.
+        ' rebuilt at once, before another click can reuse a stale offset.
         _spellCheckDirty = True
+        SpellCheck_Tick(Nothing, EventArgs.Empty)
         txtEditor.Focus()
     End Sub
 

@@ -21,18 +21,18 @@ Public Class RetroMsgBox
                                 ByVal caption As String,
                                 ByVal buttons As MessageBoxButtons,
                                 Optional ByVal icon As MessageBoxIcon = MessageBoxIcon.None) As DialogResult
-        Using box As New RetroMsgBox(text, buttons)
+        Using box As New RetroMsgBox(text, caption, buttons)
             box.ShowDialog(owner)
             ' The result is read inside the Using block, before End Using disposes the form.
             Return box.DialogResult
         End Using
     End Function
 
-    Private Sub New(ByVal messageText As String, ByVal buttons As MessageBoxButtons)
-        BuildForm(messageText, buttons)
+    Private Sub New(ByVal messageText As String, ByVal caption As String, ByVal buttons As MessageBoxButtons)
+        BuildForm(messageText, caption, buttons)
     End Sub
 
-    Private Sub BuildForm(ByVal messageText As String, ByVal buttons As MessageBoxButtons)
+    Private Sub BuildForm(ByVal messageText As String, ByVal caption As String, ByVal buttons As MessageBoxButtons)
         ' No title bar - borderless look like the rest of the app
         FormBorderStyle = FormBorderStyle.None
         BackColor = BgColor
@@ -45,8 +45,10 @@ Public Class RetroMsgBox
                               ' Each rectangle is one pixel smaller than the area it frames so its
                               ' right and bottom edges stay inside the form. The inner frame is
                               ' inset by 2 pixels.
-                              ev.Graphics.DrawRectangle(New Pen(BarLine), 0, 0, Width - 1, Height - 1)
-                              ev.Graphics.DrawRectangle(New Pen(BarLine), 2, 2, Width - 5, Height - 5)
+                              Using pen As New Pen(BarLine)
+                                  ev.Graphics.DrawRectangle(pen, 0, 0, Width - 1, Height - 1)
+                                  ev.Graphics.DrawRectangle(pen, 2, 2, Width - 5, Height - 5)
+                              End Using
                           End Sub
 
         ' Title bar strip
@@ -58,7 +60,7 @@ Public Class RetroMsgBox
         Controls.Add(titleBar)
 
         Dim lblTitle = New Label With {
-            .Text = "  BraveRen",
+            .Text = "  " & caption,
             .ForeColor = Amber,
             .BackColor = Color.Transparent,
             .Font = New Font("Courier New", 12, FontStyle.Bold),

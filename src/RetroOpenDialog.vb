@@ -76,8 +76,10 @@ Public Class RetroOpenDialog
         KeyPreview = True
 
         AddHandler Paint, Sub(s, ev)
-                              ev.Graphics.DrawRectangle(New Pen(BarLine, 1), 0, 0, Width - 1, Height - 1)
-                              ev.Graphics.DrawRectangle(New Pen(BarLine, 1), 2, 2, Width - 5, Height - 5)
+                              Using pen As New Pen(BarLine, 1)
+                                  ev.Graphics.DrawRectangle(pen, 0, 0, Width - 1, Height - 1)
+                                  ev.Graphics.DrawRectangle(pen, 2, 2, Width - 5, Height - 5)
+                              End Using
                           End Sub
 
         ' Title bar
@@ -240,7 +242,9 @@ Public Class RetroOpenDialog
             Dim y = (i - scrollOffset) * RowH
             If y > listPanel.Height Then Exit For
             If i = selectedIndex Then
-                g.FillRectangle(New SolidBrush(SelBg), 0, y, listPanel.Width, RowH)
+                Using br As New SolidBrush(SelBg)
+                    g.FillRectangle(br, 0, y, listPanel.Width, RowH)
+                End Using
             End If
             Dim entry = entries(i)
             Dim tc = If(entry.IsDir, Amber, AmberDim)
@@ -258,7 +262,9 @@ Public Class RetroOpenDialog
             End If
         Next
         If listPanel.Focused Then
-            g.DrawRectangle(New Pen(Color.FromArgb(80, 55, 0), 1), 0, 0, listPanel.Width - 1, listPanel.Height - 1)
+            Using pen As New Pen(Color.FromArgb(80, 55, 0), 1)
+                g.DrawRectangle(pen, 0, 0, listPanel.Width - 1, listPanel.Height - 1)
+            End Using
         End If
     End Sub
 

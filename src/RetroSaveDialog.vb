@@ -72,8 +72,10 @@ Partial Public Class RetroSaveDialog
 
         ' The form has no border style, so this double frame is its only outline.
         AddHandler Paint, Sub(s, ev)
-                              ev.Graphics.DrawRectangle(New Pen(BarLine), 0, 0, Width - 1, Height - 1)
-                              ev.Graphics.DrawRectangle(New Pen(BarLine), 2, 2, Width - 5, Height - 5)
+                              Using pen As New Pen(BarLine)
+                                  ev.Graphics.DrawRectangle(pen, 0, 0, Width - 1, Height - 1)
+                                  ev.Graphics.DrawRectangle(pen, 2, 2, Width - 5, Height - 5)
+                              End Using
                           End Sub
 
         Dim titleBar As New Panel() With {
@@ -273,12 +275,18 @@ Partial Public Class RetroSaveDialog
             Dim y = (i - scrollOffset) * RowH
             ' Rows that start inside the panel are drawn even when cut off at the bottom.
             If y > listPanel.Height Then Exit For
-            If i = selectedIndex Then g.FillRectangle(New SolidBrush(SelBg), 0, y, listPanel.Width, RowH)
+            If i = selectedIndex Then
+                Using br As New SolidBrush(SelBg)
+                    g.FillRectangle(br, 0, y, listPanel.Width, RowH)
+                End Using
+            End If
             Dim clr = If(entries(i).IsDir, Amber, AmberDim)
             TextRenderer.DrawText(g, entries(i).Label, ListFont, New Rectangle(8, y + 1, listPanel.Width - 10, RowH - 2), clr, TextFormatFlags.EndEllipsis Or TextFormatFlags.VerticalCenter)
         Next
         If listPanel.Focused Then
-            g.DrawRectangle(New Pen(Color.FromArgb(80, 55, 0), 1), 0, 0, listPanel.Width - 1, listPanel.Height - 1)
+            Using pen As New Pen(Color.FromArgb(80, 55, 0), 1)
+                g.DrawRectangle(pen, 0, 0, listPanel.Width - 1, listPanel.Height - 1)
+            End Using
         End If
     End Sub
 

@@ -122,8 +122,10 @@ Public Class RetroSettingsDialog
                               ' There are two rectangles 2 px apart. The -1 and -5 keep the lines
                               ' inside the form; at a width of 740 the outer line spans x 0 to
                               ' 739.
-                              ev.Graphics.DrawRectangle(New Pen(BarLine), 0, 0, Width - 1, Height - 1)
-                              ev.Graphics.DrawRectangle(New Pen(BarLine), 2, 2, Width - 5, Height - 5)
+                              Using pen As New Pen(BarLine)
+                                  ev.Graphics.DrawRectangle(pen, 0, 0, Width - 1, Height - 1)
+                                  ev.Graphics.DrawRectangle(pen, 2, 2, Width - 5, Height - 5)
+                              End Using
                           End Sub
 
         ' ── Title bar ────────────────────────────────────────────────────────

@@ -135,6 +135,7 @@ Friend Class SpellCheckManager
                 Marshal.ReleaseComObject(err)
                 err = Nothing
             Loop
+            Marshal.ReleaseComObject(enumerator)
         Catch
             ' Spell check not available or failed
         End Try

@@ -87,7 +87,9 @@ Public Class SplashScreen
         barTrack.Controls.Add(_fillPanel)
 
         AddHandler Me.Paint, Sub(s, ev)
-            ev.Graphics.DrawRectangle(New Pen(ClrBarLine), 0, 0, Me.Width - 1, Me.Height - 1)
+            Using pen As New Pen(ClrBarLine)
+                ev.Graphics.DrawRectangle(pen, 0, 0, Me.Width - 1, Me.Height - 1)
+            End Using
         End Sub
 
         ' Progress comes from elapsed clock time, not a tick count, so late ticks don't slow the
