@@ -332,7 +332,7 @@ Public Class Form1
         rc.Top = 40
         rc.Right = txtEditor.Width - lm
         rc.Bottom = txtEditor.Height - 20
-        NativeMethods.SendMessage(txtEditor.Handle, &HB3, 0, rc)   ' EM_SETRECT
+        NativeMethods.SendMessage(txtEditor.Handle, NativeMethods.EM_SETRECT, 0, rc)
         txtEditor.Invalidate()
         ' Redraw ruler ticks to match new margin
         If pnlRuler IsNot Nothing Then pnlRuler.Invalidate()
@@ -558,8 +558,8 @@ Public Class Form1
         If txtEditor Is Nothing OrElse pnlScroll Is Nothing Then
             Return New Rectangle(1, 0, 12, 30)
         End If
-        Dim firstLine As Integer = NativeMethods.SendMsg(txtEditor.Handle, &HCE, 0, 0)   ' EM_GETFIRSTVISIBLELINE
-        Dim totalLines As Integer = Math.Max(1, NativeMethods.SendMsg(txtEditor.Handle, &HBA, 0, 0))   ' EM_GETLINECOUNT
+        Dim firstLine As Integer = NativeMethods.SendMsg(txtEditor.Handle, NativeMethods.EM_GETFIRSTVISIBLELINE, 0, 0)
+        Dim totalLines As Integer = Math.Max(1, NativeMethods.SendMsg(txtEditor.Handle, NativeMethods.EM_GETLINECOUNT, 0, 0))
         ' Visible lines are estimated from font height, so this is approximate when the editor
         ' rect has top and bottom padding.
         Dim visibleLines As Integer = Math.Max(1, txtEditor.ClientSize.Height \ txtEditor.Font.Height)
@@ -598,18 +598,18 @@ Public Class Form1
             ' Clicked on thumb — start drag
             scrollDragActive = True
             scrollDragStartY = e.Y
-            scrollDragStartLine = NativeMethods.SendMsg(txtEditor.Handle, &HCE, 0, 0)   ' EM_GETFIRSTVISIBLELINE
+            scrollDragStartLine = NativeMethods.SendMsg(txtEditor.Handle, NativeMethods.EM_GETFIRSTVISIBLELINE, 0, 0)
         Else
-            ' Clicked on track — page jump (SB_PAGEUP = 2, SB_PAGEDOWN = 3)
-            Dim msg As Integer = If(e.Y < thumb.Top, 2, 3)
-            NativeMethods.SendMsg(txtEditor.Handle, &H115, msg, 0)   ' WM_VSCROLL
+            ' Clicked on track — page jump
+            Dim msg As Integer = If(e.Y < thumb.Top, NativeMethods.SB_PAGEUP, NativeMethods.SB_PAGEDOWN)
+            NativeMethods.SendMsg(txtEditor.Handle, NativeMethods.WM_VSCROLL, msg, 0)
             pnlScroll.Invalidate()
         End If
         txtEditor.Focus()
     End Sub
     Private Sub ScrollBar_MouseMove(sender As Object, e As MouseEventArgs)
         If Not scrollDragActive Then Exit Sub
-        Dim totalLines As Integer = Math.Max(1, NativeMethods.SendMsg(txtEditor.Handle, &HBA, 0, 0))   ' EM_GETLINECOUNT
+        Dim totalLines As Integer = Math.Max(1, NativeMethods.SendMsg(txtEditor.Handle, NativeMethods.EM_GETLINECOUNT, 0, 0))
         Dim visibleLines As Integer = Math.Max(1, txtEditor.ClientSize.Height \ txtEditor.Font.Height)
         Dim trackH As Integer = pnlScroll.Height
         Dim thumbH As Integer = Math.Max(18, CInt(trackH * visibleLines / totalLines))
@@ -623,10 +623,10 @@ Public Class Form1
         ' over a 540 px track moves 67 lines.
         Dim deltaLines As Long = CLng(maxFirst) * (e.Y - scrollDragStartY) \ usable
         Dim targetLine As Long = Math.Max(0, Math.Min(maxFirst, scrollDragStartLine + deltaLines))
-        Dim curFirst As Integer = NativeMethods.SendMsg(txtEditor.Handle, &HCE, 0, 0)   ' EM_GETFIRSTVISIBLELINE
+        Dim curFirst As Integer = NativeMethods.SendMsg(txtEditor.Handle, NativeMethods.EM_GETFIRSTVISIBLELINE, 0, 0)
         ' EM_LINESCROLL scrolls by a relative count, so it is given the distance from the current
         ' first line rather than the target line itself.
-        NativeMethods.SendMsg(txtEditor.Handle, &HB6, 0, CInt(targetLine - curFirst))   ' EM_LINESCROLL
+        NativeMethods.SendMsg(txtEditor.Handle, NativeMethods.EM_LINESCROLL, 0, CInt(targetLine - curFirst))
         pnlScroll.Invalidate()
     End Sub
     Private Sub ScrollBar_MouseUp(sender As Object, e As MouseEventArgs)
@@ -1728,10 +1728,10 @@ Public Class Form1
         ' Clear highlights in the visible viewport only, then re-highlight.
         ' For very long docs this is both faster and avoids unbounded layout-forcing.
         ' Determine the visible line range.
-        Dim firstLine As Integer = NativeMethods.SendMsg(txtEditor.Handle, &HCE, 0, 0)   ' EM_GETFIRSTVISIBLELINE
+        Dim firstLine As Integer = NativeMethods.SendMsg(txtEditor.Handle, NativeMethods.EM_GETFIRSTVISIBLELINE, 0, 0)
         ' Two extra lines cover partly visible lines at the bottom edge.
         Dim visLines As Integer = Math.Max(1, txtEditor.ClientSize.Height \ txtEditor.Font.Height) + 2
-        Dim totalLines As Integer = Math.Max(1, NativeMethods.SendMsg(txtEditor.Handle, &HBA, 0, 0))   ' EM_GETLINECOUNT
+        Dim totalLines As Integer = Math.Max(1, NativeMethods.SendMsg(txtEditor.Handle, NativeMethods.EM_GETLINECOUNT, 0, 0))
         Dim visStart As Integer = Math.Max(0, txtEditor.GetFirstCharIndexFromLine(firstLine))
         ' The end line is clamped to the last line. For the last line, GetFirstCharIndexFromLine
         ' of the next line returns -1, and visEnd falls back to the full length.
