@@ -227,7 +227,7 @@ Public Class Form1
         pnlFind.Visible = False
         AddHandler pnlFind.Paint, AddressOf DrawBarBorderTop
 
-        Dim lblFindLabel = MakeLabel(pnlFind, "FIND:", 10, 7, 55, 22, ClrAmberDim, 11)
+        MakeLabel(pnlFind, "FIND:", 10, 7, 55, 22, ClrAmberDim, 11)
 
         txtFind = New TextBox()
         txtFind.BackColor = Color.FromArgb(25, 16, 0)
@@ -240,7 +240,7 @@ Public Class Form1
 
         lblFindStatus = MakeLabel(pnlFind, "", 295, 7, 130, 22, ClrAmber, 10)
 
-        Dim lblReplaceLabel = MakeLabel(pnlFind, "REPLACE:", 432, 7, 80, 22, ClrAmberDim, 11)
+        MakeLabel(pnlFind, "REPLACE:", 432, 7, 80, 22, ClrAmberDim, 11)
 
         txtReplace = New TextBox()
         txtReplace.BackColor = Color.FromArgb(25, 16, 0)
@@ -1148,8 +1148,8 @@ Public Class Form1
                 Dim selected As String = dlg.SelectedPath
                 ' The overwrite prompt is skipped when saving over the open file. Paths are
                 ' compared case-insensitively, as Windows paths are.
-                If System.IO.File.Exists(selected) AndAlso Not String.Equals(selected, currentFilePath, StringComparison.OrdinalIgnoreCase) Then
-                    Dim confirm = RetroMsgBox.Show(Me, $"'{System.IO.Path.GetFileName(selected)}' already exists.{Environment.NewLine}Overwrite it?", "BraveRen", MessageBoxButtons.YesNo, MessageBoxIcon.None)
+                If File.Exists(selected) AndAlso Not String.Equals(selected, currentFilePath, StringComparison.OrdinalIgnoreCase) Then
+                    Dim confirm = RetroMsgBox.Show(Me, $"'{Path.GetFileName(selected)}' already exists.{Environment.NewLine}Overwrite it?", "BraveRen", MessageBoxButtons.YesNo, MessageBoxIcon.None)
                     If confirm = DialogResult.No Then Exit Sub
                 End If
                 SaveToPath(selected)

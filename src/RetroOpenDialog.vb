@@ -18,15 +18,7 @@ Public Class RetroOpenDialog
     ''' <summary>
     ''' Stays empty unless a file was chosen, so read it only after an OK result.
     ''' </summary>
-    Private _SelectedPath As String = ""
-    Public Property SelectedPath As String
-        Get
-            Return _SelectedPath
-        End Get
-        Set(value As String)
-            _SelectedPath = value
-        End Set
-    End Property
+    Public Property SelectedPath As String = ""
 
     Private currentDir As String
     Private entries As New List(Of DirEntry)
@@ -224,8 +216,7 @@ Public Class RetroOpenDialog
                     Function(fi) {".txt", ".rtf", ".docx"}.Contains(Path.GetExtension(fi).ToLower())).OrderBy(Function(x) x)
                 ' If anything in this loop throws, the catch ends it and the remaining files are
                 ' not listed.
-                Dim fi2 = New FileInfo(f)
-                entries.Add(New DirEntry With {.Name = $"   {Path.GetFileName(f)}", .FullPath = f, .IsDir = False, .Size = fi2.Length})
+                entries.Add(New DirEntry With {.Name = $"   {Path.GetFileName(f)}", .FullPath = f, .IsDir = False, .Size = New FileInfo(f).Length})
             Next
         Catch
         End Try
