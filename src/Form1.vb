@@ -764,9 +764,9 @@ Public Class Form1
             ' The ruler column comes from the caret's pixel position, not its character offset.
             ' For example, margin 300, char width 9.6 and caret X 396 give column 11. Until
             ' DrawRuler has measured a char width (0), the character column is used instead.
-            Dim fpx As Integer = If(_rulerCharW > 0, CInt((ptPos.X - editorMargin) / _rulerCharW) + 1, columnNumber)
-            Dim ruleChanged As Boolean = (fpx <> cursorCol)
-            cursorCol = fpx
+            Dim rulerCol As Integer = If(_rulerCharW > 0, CInt((ptPos.X - editorMargin) / _rulerCharW) + 1, columnNumber)
+            Dim ruleChanged As Boolean = (rulerCol <> cursorCol)
+            cursorCol = rulerCol
             lblLineCol.Text = $"Ln {lineNumber}  Col {columnNumber}"
             ' The ruler is repainted only when the caret column moves, not on every selection
             ' change.
@@ -1837,23 +1837,23 @@ Public Class Form1
         pnlSpell.Controls.Add(arrowLbl)
         ' ── 3 suggestion buttons ──────────────────────────────────────────────
         ReDim _spellSugBtns(2)
-        For _sugI As Integer = 0 To 2
+        For i As Integer = 0 To 2
             ' The copy gives each handler its own button index.
-            Dim _idx = _sugI
-            _spellSugBtns(_idx) = New Button() With {
+            Dim idx = i
+            _spellSugBtns(idx) = New Button() With {
                 .Text = "", .FlatStyle = FlatStyle.Flat,
                 .Font = New Font("Courier New", 9),
                 .BackColor = ClrEditorBg, .ForeColor = ClrEditorGreen,
-                .Location = New Point(230 + _idx * 112, 7),
+                .Location = New Point(230 + idx * 112, 7),
                 .Size = New Size(108, 24), .Visible = False,
                 .Cursor = Cursors.Hand
             }
-            _spellSugBtns(_idx).FlatAppearance.BorderColor = ClrEditorBarLine
-            _spellSugBtns(_idx).FlatAppearance.BorderSize = 1
-            _spellSugBtns(_idx).FlatAppearance.MouseOverBackColor = Color.FromArgb(0, 30, 12)
-            AddHandler _spellSugBtns(_idx).Click,
-                Sub(s2, ev2) ApplySpellSuggestion(_spellSugBtns(_idx).Text)
-            pnlSpell.Controls.Add(_spellSugBtns(_idx))
+            _spellSugBtns(idx).FlatAppearance.BorderColor = ClrEditorBarLine
+            _spellSugBtns(idx).FlatAppearance.BorderSize = 1
+            _spellSugBtns(idx).FlatAppearance.MouseOverBackColor = Color.FromArgb(0, 30, 12)
+            AddHandler _spellSugBtns(idx).Click,
+                Sub(s2, ev2) ApplySpellSuggestion(_spellSugBtns(idx).Text)
+            pnlSpell.Controls.Add(_spellSugBtns(idx))
         Next
         ' ── "n/N" position indicator ──────────────────────────────────────────
         lblSpellCount = New Label() With {

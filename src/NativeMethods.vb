@@ -38,8 +38,6 @@ Friend Module NativeMethods
     Public Function SendMsg(hWnd As IntPtr, msg As Integer, wParam As Integer, lParam As Integer) As Integer
     End Function
 
-    ' ── Windows Caret API ───────────────────────────────────────────────────────
-
     <DllImport("user32.dll", EntryPoint:="FindWindow", CharSet:=CharSet.Auto, SetLastError:=True)>
     Public Function FindWindow(lpClassName As String, lpWindowName As String) As IntPtr
     End Function
@@ -51,6 +49,8 @@ Friend Module NativeMethods
 
     Public Const SW_HIDE As Integer = 0
     Public Const SW_SHOW As Integer = 5
+
+    ' ── Windows Caret API ───────────────────────────────────────────────────────
     ''' <summary>
     ''' A new caret starts hidden until ShowCaret is called. hBitmap IntPtr.Zero gives a solid
     ''' caret.

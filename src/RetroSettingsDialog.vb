@@ -209,12 +209,12 @@ Public Class RetroSettingsDialog
         ' Zero minutes is the "Off" choice.
         Dim saves = {("Off", 0), ("1 min", 1), ("5 min", 5), ("10 min", 10), ("30 min", 30)}
         bx = LABEL_W
-        For Each s In saves
-            Dim captured = s
+        For Each save In saves
+            Dim captured = save
             Dim btn = AddOptionButton(captured.Item1, bx, y, 70,
                 _autoSave = captured.Item2)
             _saveBtns(captured.Item2) = btn
-            AddHandler btn.Click, Sub(ev_s, ev)
+            AddHandler btn.Click, Sub(s, ev)
                                       _autoSave = captured.Item2
                                       ResultSettings.AutoSaveMinutes = captured.Item2
                                       UpdateStates()
@@ -234,7 +234,7 @@ Public Class RetroSettingsDialog
             Dim btn = AddOptionButton(captured.Item1, bx, y, 70,
                 _blackout = captured.Item2)
             _blackoutBtns(captured.Item2) = btn
-            AddHandler btn.Click, Sub(ev_s, ev)
+            AddHandler btn.Click, Sub(s, ev)
                                       _blackout = captured.Item2
                                       ResultSettings.MultiMonitorBlackout = captured.Item2
                                       UpdateStates()

@@ -48,7 +48,7 @@ Public Class SplashScreen
         }
         Controls.Add(lblFrom)
 
-        Dim lblCare = New Label() With {
+        Dim lblCopyright = New Label() With {
             .Text      = "Copyright © 2026 LanviRia. All rights reserved.",
             .ForeColor = ClrAmberDim,
             .BackColor = Color.Transparent,
@@ -57,7 +57,7 @@ Public Class SplashScreen
             .Size      = New Size(700, 22),
             .TextAlign = ContentAlignment.MiddleCenter
         }
-        Controls.Add(lblCare)
+        Controls.Add(lblCopyright)
 
         Dim lblVersion = New Label() With {
             .Text      = "Version 1.0   |   Released July 2026",
