@@ -621,7 +621,7 @@ Public Class Form1
         ' Long arithmetic keeps maxFirst times the pixel delta from overflowing on very long
         ' documents. For example, 270 scrollable lines with the mouse 135 px below the drag start
         ' over a 540 px track moves 67 lines.
-        Dim deltaLines As Long = CLng(maxFirst) * (e.Y - scrollDragStartY) \ usable
+        Dim deltaLines As Long = maxFirst * (e.Y - scrollDragStartY) \ usable
         Dim targetLine As Long = Math.Max(0, Math.Min(maxFirst, scrollDragStartLine + deltaLines))
         Dim curFirst As Integer = NativeMethods.SendMsg(txtEditor.Handle, NativeMethods.EM_GETFIRSTVISIBLELINE, 0, 0)
         ' EM_LINESCROLL scrolls by a relative count, so it is given the distance from the current
